@@ -105,7 +105,7 @@ Public Class BwxHandler
         End If
         ' A matching Atr must carry a V attribute, or this line throws instead of returning an
         ' empty string.
-        Return xmlThisRoot.Attributes.Item("V").Value
+        Return xmlThisRoot.Attributes("V").Value
     End Function
     Public Function GetObjAttr(ByVal asAttrName As String) As String
         Dim xmlThisRoot As XmlNode
@@ -119,7 +119,7 @@ Public Class BwxHandler
         If xmlThisRoot Is Nothing Then
             Return ""
         End If
-        Return xmlThisRoot.Attributes.Item("V").Value
+        Return xmlThisRoot.Attributes("V").Value
     End Function
     Public Function GetGarmentTime() As String
         Dim xmlThisRoot As XmlNode
@@ -138,7 +138,7 @@ Public Class BwxHandler
             Return ""
         End If
         ' Reads the TM attribute of the Garment element directly under the root.
-        Return xmlThisRoot.Attributes.Item("TM").Value
+        Return xmlThisRoot.Attributes("TM").Value
     End Function
     Public Function CloseFile()
         m_oDoc = Nothing
@@ -313,7 +313,7 @@ Public Class BwxHandler
 
     Public ReadOnly Property SecName() As String
         Get
-            Return m_currSection.Attributes.Item("N").Value
+            Return m_currSection.Attributes("N").Value
         End Get
     End Property
 
@@ -357,7 +357,7 @@ Public Class BwxHandler
             NewSection.AppendChild(xmlThisRoot)
             Return ""
         End If
-        xmlThisRoot.Attributes.Item("V").Value = asValue
+        xmlThisRoot.Attributes("V").Value = asValue
         Return ""
 
     End Function

@@ -228,14 +228,14 @@ Public Class FilesXmlHandler
 
         If m_oDoc Is Nothing Then Return 0
         If m_oDoc.FirstChild Is Nothing Then Return 0
-        loAttr = m_oDoc.FirstChild.Attributes.Item("VER")
+        loAttr = m_oDoc.FirstChild.Attributes("VER")
         If loAttr Is Nothing Then Return 0
         Return loAttr.Value
     End Function
     Public Function SetXMLFileVersion(ByVal anVer As Integer)
         Dim loAttr As System.Xml.XmlAttribute
 
-        loAttr = m_oDoc.FirstChild.Attributes.Item("VER")
+        loAttr = m_oDoc.FirstChild.Attributes("VER")
         If loAttr Is Nothing Then loAttr = m_oDoc.FirstChild.Attributes.Append(m_oDoc.CreateNode(System.Xml.XmlNodeType.Attribute, "", "VER", ""))
         loAttr.Value = anVer
     End Function
