@@ -488,7 +488,7 @@ Public Class Encryptor
             loCs.Write(loUnicodeBytes, 0, loUnicodeBytes.Length)
             loCs.FlushFinalBlock()
 
-            Return m_uniEncoder.GetString(loOriginal.ToArray)
+            Return Convert.ToBase64String(loOriginal.ToArray)
         Catch
             Return ""
         End Try
@@ -505,7 +505,7 @@ Public Class Encryptor
             loOriginal = New System.IO.MemoryStream
             loCs = New System.Security.Cryptography.CryptoStream(loOriginal, m_decryptor, System.Security.Cryptography.CryptoStreamMode.Write)
 
-            loUnicodeBytes = m_uniEncoder.GetBytes(asSrc)
+            loUnicodeBytes = Convert.FromBase64String(asSrc)
 
             loCs.Write(loUnicodeBytes, 0, loUnicodeBytes.Length)
             loCs.FlushFinalBlock()
