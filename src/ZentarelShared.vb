@@ -440,7 +440,7 @@ Public Class FilesXmlHandler
         If aFs Is Nothing Then Exit Sub
 
         lXmlw = New System.Xml.XmlTextWriter(aFs, Nothing)
-        m_oDoc.Save(lXmlw)
+        m_oDoc.WriteTo(lXmlw)
         lXmlw.Flush()
     End Sub
 
