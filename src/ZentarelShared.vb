@@ -348,7 +348,7 @@ Public Class FilesXmlHandler
         Dim loSearchStr As String
         Dim loNode As System.Xml.XmlNode
 
-        asFileName.ToUpper()
+        asFileName = asFileName.ToUpper()
         loSearchStr = "FILE[@N=""" & asFileName & """]"
         loNode = m_oDoc.FirstChild
         If loNode Is Nothing Then Return False
@@ -372,7 +372,7 @@ Public Class FilesXmlHandler
         loNode.Attributes.Append(m_oDoc.CreateNode(System.Xml.XmlNodeType.Attribute, "", "MTIME", ""))
         loNode.Attributes.Append(m_oDoc.CreateNode(System.Xml.XmlNodeType.Attribute, "", "FE", ""))
 
-        asName.ToUpper()
+        asName = asName.ToUpper()
         loNode.Attributes("N").Value = asName
         loNode.Attributes("MTIME").Value = aiModTime
         loNode.Attributes("FE").Value = aiExists
