@@ -92,8 +92,9 @@ Public Class BwxHandler
         ' Names are placed inside double quotes in the XPath, so a name containing a double quote
         ' makes the expression invalid and SelectSingleNode throws.
         vThisNode = "Obj[@N=""" + asSectionName + """]/Atr [@N=""" + asAttrName + """]"
-        ' The document's first child is taken as the root that sections are searched under.
-        xmlSection = m_oDoc.FirstChild
+        ' The document element is the root that sections are searched under, so an XML
+        ' declaration or comment before it is passed over.
+        xmlSection = m_oDoc.DocumentElement
         If xmlSection Is Nothing Then
             Return ""
         End If
@@ -127,7 +128,7 @@ Public Class BwxHandler
         Dim xmlSection As XmlNode
 
         vThisNode = "Garment"
-        xmlSection = m_oDoc.FirstChild
+        xmlSection = m_oDoc.DocumentElement
         If xmlSection Is Nothing Then
             Return ""
         End If
@@ -231,8 +232,8 @@ Public Class BwxHandler
         xmlRep = New XmlDocument
         xmlRep.XmlResolver = Nothing
         xmlRep.LoadXml(asXml)
-        NodeTo = xmlRep.FirstChild
-        ' Only the children of the parsed fragment's first node are copied, so its outer element
+        NodeTo = xmlRep.DocumentElement
+        ' Only the children of the parsed fragment's root element are copied, so that element
         ' is dropped. For example, "<X><Atr N=""a""/></X>" leaves the section holding just the
         ' Atr. The section's own N attribute is kept because InnerXml replaces children only.
         m_currSection.InnerXml = NodeTo.InnerXml
@@ -248,7 +249,7 @@ Public Class BwxHandler
         Dim xmlSection As XmlNode
         Dim xmlThisRoot As XmlNode
         vThisNode = "Obj[@N=""" + asSecName + """]"
-        xmlSection = m_oDoc.FirstChild
+        xmlSection = m_oDoc.DocumentElement
         If xmlSection Is Nothing Then
             Return ""
         End If
@@ -267,7 +268,7 @@ Public Class BwxHandler
         Dim xmlSection As XmlNode
         Dim xmlThisRoot As XmlNode
         vThisNode = "Obj[@N=""" + asSecName + """]"
-        xmlSection = m_oDoc.FirstChild
+        xmlSection = m_oDoc.DocumentElement
         If xmlSection Is Nothing Then
             Return ""
         End If
@@ -291,7 +292,7 @@ Public Class BwxHandler
 
     End Property
     Public Function MoveFirstSec() As XmlNode
-        m_currSection = m_oDoc.FirstChild.FirstChild
+        m_currSection = m_oDoc.DocumentElement.FirstChild
         If m_currSection Is Nothing Then
             m_bEOF = True
         Else
@@ -324,7 +325,7 @@ Public Class BwxHandler
         Dim theAttr As XmlAttribute
 
         vThisNode = "Obj[@N=""" + asSectionName + """]/Atr [@N=""" + asAttrName + """]"
-        xmlSection = m_oDoc.FirstChild
+        xmlSection = m_oDoc.DocumentElement
         If xmlSection Is Nothing Then
             Return "Empty document"
         End If

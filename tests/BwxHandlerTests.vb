@@ -9,6 +9,7 @@ Public Module TempFiles
 End Module
 
 Public Class BwxHandlerTests
+    Private Const Decl As String = "<?xml version=""1.0"" encoding=""utf-8""?>"
     Private Const Sample As String = "<BW_XML><Garment TM=""20261216"" /><Obj N=""DB""><Atr N=""Host"" V=""localhost"" T=""S"" /></Obj><Obj N=""UI""><Atr N=""Lang"" V=""en"" T=""S"" /></Obj><Obj N=""Log"" /></BW_XML>"
 
     <Fact>
@@ -25,7 +26,7 @@ Public Class BwxHandlerTests
         Assert.Equal("10", h.GetObjAttr("W"))
         Assert.Equal("", h.GetObjAttr("Rows"))
         h.InsertSection("S2")
-        h.InsertSectionInnerXml("<X><Atr N=""a"" V=""1"" T=""S"" /></X>")
+        h.InsertSectionInnerXml(Decl & "<X><Atr N=""a"" V=""1"" T=""S"" /></X>")
         Assert.Equal("<BW_XML><Obj N=""DB""><Atr N=""Host"" V=""localhost"" T=""S"" /><Obj N=""Tbl""><Atr N=""Rows"" V=""3"" T=""I"" />" &
                      "<Obj N=""Col""><Atr N=""W"" V=""10"" T=""I"" /></Obj></Obj></Obj><Obj N=""S2""><Atr N=""a"" V=""1"" T=""S"" /></Obj></BW_XML>", h.GetOuterXml())
         Assert.Equal(h.GetOuterXml(), h.GetInnerXml())
@@ -34,7 +35,7 @@ Public Class BwxHandlerTests
     <Fact>
     Public Sub OpensFileAndReadsIt()
         Dim lsPath As String = NewPath()
-        File.WriteAllText(lsPath, Sample)
+        File.WriteAllText(lsPath, Decl & Sample)
         Dim h As New BwxHandler
         Assert.Equal("", h.OpenFile(lsPath))
         Assert.Equal("localhost", h.GetSecAttr("DB", "Host"))
@@ -58,7 +59,7 @@ Public Class BwxHandlerTests
     <Fact>
     Public Sub WalksSections()
         Dim h As New BwxHandler
-        h.LoadXml(Sample.Replace("<Garment TM=""20261216"" />", ""))
+        h.LoadXml(Decl & Sample.Replace("<Garment TM=""20261216"" />", ""))
         Dim lsNames As String = ""
         h.MoveFirstSec()
         While Not h.EOF
@@ -74,7 +75,7 @@ Public Class BwxHandlerTests
     <Fact>
     Public Sub ChangesAndSavesDocument()
         Dim lsPath As String = NewPath()
-        File.WriteAllText(lsPath, Sample)
+        File.WriteAllText(lsPath, Decl & Sample)
         Dim h As New BwxHandler
         h.OpenFile(lsPath)
         Assert.Equal("", h.SetSecAttr("DB", "Host", "db1", "I"))
