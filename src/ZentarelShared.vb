@@ -212,6 +212,10 @@ Public Class Gen
             loFS.Close()
             loMutex.ReleaseMutex()
         Catch ex As Exception
+            ' Each exception above is thrown with the mutex held, AbandonedMutexException too.
+            loMutex.ReleaseMutex()
+        Finally
+            loMutex.Close()
         End Try
     End Sub
 End Class
