@@ -85,61 +85,61 @@ Public Class BwxHandler
         Return ""
     End Function
     Public Function GetSecAttr(ByVal asSectionName As String, ByVal asAttrName As String) As String
-        Dim xmlThisRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         Dim vThisNode As Object
-        Dim xmlSection As XmlNode
+        Dim xmlRoot As XmlNode
 
         ' Names are placed inside double quotes in the XPath, so a name containing a double quote
         ' makes the expression invalid and SelectSingleNode throws.
         vThisNode = "Obj[@N=""" + asSectionName + """]/Atr [@N=""" + asAttrName + """]"
         ' The document element is the root that sections are searched under, so an XML
         ' declaration or comment before it is passed over.
-        xmlSection = m_oDoc.DocumentElement
-        If xmlSection Is Nothing Then
+        xmlRoot = m_oDoc.DocumentElement
+        If xmlRoot Is Nothing Then
             Return ""
         End If
 
-        xmlThisRoot = xmlSection.SelectSingleNode(vThisNode)
+        xmlThisNode = xmlRoot.SelectSingleNode(vThisNode)
 
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             Return ""
         End If
         ' A matching Atr must carry a V attribute, or this line throws instead of returning an
         ' empty string.
-        Return xmlThisRoot.Attributes("V").Value
+        Return xmlThisNode.Attributes("V").Value
     End Function
     Public Function GetObjAttr(ByVal asAttrName As String) As String
-        Dim xmlThisRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         Dim vThisNode As Object
 
 
         vThisNode = "Atr [@N=""" + asAttrName + """]"
         ' Needs a current object set by InsertObject or InsertChildObject.
-        xmlThisRoot = m_currObj.SelectSingleNode(vThisNode)
+        xmlThisNode = m_currObj.SelectSingleNode(vThisNode)
 
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             Return ""
         End If
-        Return xmlThisRoot.Attributes("V").Value
+        Return xmlThisNode.Attributes("V").Value
     End Function
     Public Function GetGarmentTime() As String
-        Dim xmlThisRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         Dim vThisNode As Object
-        Dim xmlSection As XmlNode
+        Dim xmlRoot As XmlNode
 
         vThisNode = "Garment"
-        xmlSection = m_oDoc.DocumentElement
-        If xmlSection Is Nothing Then
+        xmlRoot = m_oDoc.DocumentElement
+        If xmlRoot Is Nothing Then
             Return ""
         End If
 
-        xmlThisRoot = xmlSection.SelectSingleNode(vThisNode)
+        xmlThisNode = xmlRoot.SelectSingleNode(vThisNode)
 
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             Return ""
         End If
         ' Reads the TM attribute of the Garment element directly under the root.
-        Return xmlThisRoot.Attributes("TM").Value
+        Return xmlThisNode.Attributes("TM").Value
     End Function
     Public Function CloseFile()
         m_oDoc = Nothing
@@ -246,39 +246,39 @@ Public Class BwxHandler
     End Function
     Public Function GetSecInnerXml(ByVal asSecName As String) As String
         Dim vThisNode As Object
-        Dim xmlSection As XmlNode
-        Dim xmlThisRoot As XmlNode
+        Dim xmlRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         vThisNode = "Obj[@N=""" + asSecName + """]"
-        xmlSection = m_oDoc.DocumentElement
-        If xmlSection Is Nothing Then
+        xmlRoot = m_oDoc.DocumentElement
+        If xmlRoot Is Nothing Then
             Return ""
         End If
 
-        xmlThisRoot = xmlSection.SelectSingleNode(vThisNode)
+        xmlThisNode = xmlRoot.SelectSingleNode(vThisNode)
 
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             Return ""
         End If
-        Return xmlThisRoot.InnerXml
+        Return xmlThisNode.InnerXml
 
 
     End Function
     Public Function GetSecOuterXml(ByVal asSecName As String) As String
         Dim vThisNode As Object
-        Dim xmlSection As XmlNode
-        Dim xmlThisRoot As XmlNode
+        Dim xmlRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         vThisNode = "Obj[@N=""" + asSecName + """]"
-        xmlSection = m_oDoc.DocumentElement
-        If xmlSection Is Nothing Then
+        xmlRoot = m_oDoc.DocumentElement
+        If xmlRoot Is Nothing Then
             Return ""
         End If
 
-        xmlThisRoot = xmlSection.SelectSingleNode(vThisNode)
+        xmlThisNode = xmlRoot.SelectSingleNode(vThisNode)
 
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             Return ""
         End If
-        Return xmlThisRoot.OuterXml
+        Return xmlThisNode.OuterXml
 
 
     End Function
@@ -319,23 +319,23 @@ Public Class BwxHandler
     End Property
 
     Public Function SetSecAttr(ByVal asSectionName As String, ByVal asAttrName As String, ByVal asValue As String, ByVal asType As String) As String
-        Dim xmlThisRoot As XmlNode
+        Dim xmlThisNode As XmlNode
         Dim vThisNode As Object
-        Dim xmlSection As XmlNode
+        Dim xmlRoot As XmlNode
         Dim theAttr As XmlAttribute
 
         vThisNode = "Obj[@N=""" + asSectionName + """]/Atr [@N=""" + asAttrName + """]"
-        xmlSection = m_oDoc.DocumentElement
-        If xmlSection Is Nothing Then
+        xmlRoot = m_oDoc.DocumentElement
+        If xmlRoot Is Nothing Then
             Return "Empty document"
         End If
-        xmlThisRoot = xmlSection.SelectSingleNode(vThisNode)
+        xmlThisNode = xmlRoot.SelectSingleNode(vThisNode)
 
         ' A missing attribute is added, and so is its section if that is missing too. An existing
         ' attribute only gets V replaced below, and its T stays as it was.
-        If xmlThisRoot Is Nothing Then
+        If xmlThisNode Is Nothing Then
             vThisNode = "Obj[@N=""" + asSectionName + """]"
-            Dim NewSection As XmlNode = xmlSection.SelectSingleNode(vThisNode)
+            Dim NewSection As XmlNode = xmlRoot.SelectSingleNode(vThisNode)
             If NewSection Is Nothing Then
                 NewSection = m_oDoc.CreateElement("Obj")
                 theAttr = m_oDoc.CreateAttribute("N")
@@ -345,20 +345,20 @@ Public Class BwxHandler
                 ' section leaves the cursor where it was.
                 m_currSection = m_oDoc.DocumentElement.AppendChild(NewSection)
             End If
-            xmlThisRoot = m_oDoc.CreateElement("Atr")
+            xmlThisNode = m_oDoc.CreateElement("Atr")
             theAttr = m_oDoc.CreateAttribute("N")
             theAttr.Value = asAttrName
-            xmlThisRoot.Attributes.Append(theAttr)
+            xmlThisNode.Attributes.Append(theAttr)
             theAttr = m_oDoc.CreateAttribute("V")
             theAttr.Value = asValue
-            xmlThisRoot.Attributes.Append(theAttr)
+            xmlThisNode.Attributes.Append(theAttr)
             theAttr = m_oDoc.CreateAttribute("T")
             theAttr.Value = asType
-            xmlThisRoot.Attributes.Append(theAttr)
-            NewSection.AppendChild(xmlThisRoot)
+            xmlThisNode.Attributes.Append(theAttr)
+            NewSection.AppendChild(xmlThisNode)
             Return ""
         End If
-        xmlThisRoot.Attributes("V").Value = asValue
+        xmlThisNode.Attributes("V").Value = asValue
         Return ""
 
     End Function
