@@ -163,40 +163,40 @@ Public Class BwxHandler
 
     End Function
     Public Function InsertSecAttr(ByVal asName As String, ByVal asValue As String, ByVal asType As String) As Integer
-        Dim canonNode As XmlNode
+        Dim theNode As XmlNode
         Dim newAttr As XmlAttribute
 
 
-        canonNode = m_oDoc.CreateElement("Atr")
+        theNode = m_oDoc.CreateElement("Atr")
         newAttr = m_oDoc.CreateAttribute("N")
         newAttr.Value = asName
-        canonNode.Attributes.Append(newAttr)
+        theNode.Attributes.Append(newAttr)
         newAttr = m_oDoc.CreateAttribute("V")
         newAttr.Value = asValue
-        canonNode.Attributes.Append(newAttr)
+        theNode.Attributes.Append(newAttr)
         newAttr = m_oDoc.CreateAttribute("T")
         newAttr.Value = asType
-        canonNode.Attributes.Append(newAttr)
-        m_currSection.AppendChild(canonNode)
+        theNode.Attributes.Append(newAttr)
+        m_currSection.AppendChild(theNode)
 
 
     End Function
     Public Function InsertObjAttr(ByVal asName As String, ByVal asValue As String, ByVal asType As String) As Integer
-        Dim canonNode As XmlNode
+        Dim theNode As XmlNode
         Dim newAttr As XmlAttribute
 
 
-        canonNode = m_oDoc.CreateElement("Atr")
+        theNode = m_oDoc.CreateElement("Atr")
         newAttr = m_oDoc.CreateAttribute("N")
         newAttr.Value = asName
-        canonNode.Attributes.Append(newAttr)
+        theNode.Attributes.Append(newAttr)
         newAttr = m_oDoc.CreateAttribute("V")
         newAttr.Value = asValue
-        canonNode.Attributes.Append(newAttr)
+        theNode.Attributes.Append(newAttr)
         newAttr = m_oDoc.CreateAttribute("T")
         newAttr.Value = asType
-        canonNode.Attributes.Append(newAttr)
-        m_currObj.AppendChild(canonNode)
+        theNode.Attributes.Append(newAttr)
+        m_currObj.AppendChild(theNode)
 
 
     End Function
