@@ -149,10 +149,8 @@ Public Class Gen
     End Function
     Public Function GetIniStrValue_Enc(ByVal asSectionName As String, ByVal asKeyName As String) As String
         Dim loEncrypt As Encryptor = New Encryptor
-        Dim lsTemp As Object
 
-        lsTemp = m_obwxHandler.GetSecAttr(asSectionName, asKeyName)
-        Return loEncrypt.Decrypt(lsTemp)
+        Return loEncrypt.Decrypt(m_obwxHandler.GetSecAttr(asSectionName, asKeyName))
     End Function
     Public Function SaveIniFile() As String
         Return m_obwxHandler.Save()
@@ -170,10 +168,8 @@ Public Class Gen
     End Function
     Public Function SetIniStrValue_Enc(ByVal asSectionName As String, ByVal asKeyName As String, ByVal asValue As String) As String
         Dim loEncrypt As Encryptor = New Encryptor
-        Dim lsTemp As Object
 
-        lsTemp = loEncrypt.Encrypt(asValue)
-        Return m_obwxHandler.SetSecAttr(asSectionName, asKeyName, lsTemp, "S")
+        Return m_obwxHandler.SetSecAttr(asSectionName, asKeyName, loEncrypt.Encrypt(asValue), "S")
     End Function
     Public Function CloseIniFile()
         m_obwxHandler.CloseFile()
